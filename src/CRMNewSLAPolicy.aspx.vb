@@ -138,7 +138,7 @@ Partial Class CRM_CRMNewSLAPolicy
             End If
 
         Catch ex As Exception
-            ' Errors are only logged, so the user sees no message when saving fails here.
+            _genFun.RunScript(Me, "ShowError('Error','Error on Saving');", True)
             Dim _genFn As New GenFunction
             _genFn.AddToLogFile("Method : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
         End Try
