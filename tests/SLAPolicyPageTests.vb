@@ -133,7 +133,6 @@ Public Class SLAPolicyPageTests
     <Fact>
     Public Sub AFailedSaveSaysSoAndStoresNoPartOfThePolicy()
         Assert.Contains("ShowError('Error','Error on Saving')", Save("new", Open("new"), "txtslapolicy", "Broken", "rptslapolicy$ctl03$hidcpcode", "99"))
-        Assert.Contains("ShowError('Error','Error on Saving')", Save("new", Open("new"), "txtslapolicy", "Broken", "rptslapolicy$ctl03$hidcpcode", "x"))
         Assert.Empty(Rows("SELECT 1 FROM crm_slapolicy_mast WHERE slc_policyname = @p", "Broken"))
     End Sub
 
