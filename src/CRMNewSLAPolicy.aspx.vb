@@ -14,8 +14,7 @@ Partial Class CRM_CRMNewSLAPolicy
     Dim _genFun As New GenFunction
     Dim _crmBll As New CrmBLL
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        Dim _genfun As New GenFunction
-        _genfun.CheckCRMSession()
+        _genFun.CheckCRMSession()
 
         ' Runs only on first load because the repeater rows and their dropdown lists are restored
         ' from view state on postback. The rows must be built before FillSLAPolicyDetails, which
@@ -33,7 +32,6 @@ Partial Class CRM_CRMNewSLAPolicy
         Try
 
             Dim _sla As New crmSLAPolicy
-            Dim _crmBll As New CrmBLL
             Dim _Data As String = ""
             Dim _sladtls As New CrmSlaPolicyDtlsDto
             Dim _slaList As New List(Of CrmSlaPolicyDtlsDto)
@@ -139,8 +137,7 @@ Partial Class CRM_CRMNewSLAPolicy
 
         Catch ex As Exception
             _genFun.RunScript(Me, "ShowError('Error','Error on Saving');", True)
-            Dim _genFn As New GenFunction
-            _genFn.AddToLogFile("Method : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
+            _genFun.AddToLogFile("Method : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
         End Try
     End Sub
     Private Sub clear()
@@ -153,7 +150,6 @@ Partial Class CRM_CRMNewSLAPolicy
     Private Sub FillSLAPolicyDetails()
         Dim dt As New DataTable
         Dim dtPolicy As New DataTable
-        Dim index As Integer = 0
         Try
 
             Dim slno As String = Request("slno")
@@ -233,14 +229,12 @@ Partial Class CRM_CRMNewSLAPolicy
             End If
 
         Catch ex As Exception
-            Dim _genFn As New GenFunction
-            _genFn.AddToLogFile("Method : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
+            _genFun.AddToLogFile("Method : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
         End Try
     End Sub
 
     Private Sub fillRptSLAPolicy()
         Dim dt As New DataTable
-        Dim index As Integer = 0
         Try
 
             ' One repeater row is created per priority returned here.
@@ -296,8 +290,7 @@ Partial Class CRM_CRMNewSLAPolicy
             ' runs after this and overwrites them.
             clear()
         Catch ex As Exception
-            Dim _genFn As New GenFunction
-            _genFn.AddToLogFile("Method : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
+            _genFun.AddToLogFile("Method : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
         End Try
     End Sub
 End Class
