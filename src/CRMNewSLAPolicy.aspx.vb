@@ -33,7 +33,7 @@ Partial Class CRM_CRMNewSLAPolicy
 
             Dim _sla As New crmSLAPolicy
             Dim _Data As String = ""
-            Dim _sladtls As New CrmSlaPolicyDtlsDto
+            Dim _sladtls As CrmSlaPolicyDtlsDto
             Dim _slaList As New List(Of CrmSlaPolicyDtlsDto)
 
 
@@ -148,8 +148,8 @@ Partial Class CRM_CRMNewSLAPolicy
     End Sub
 
     Private Sub FillSLAPolicyDetails()
-        Dim dt As New DataTable
-        Dim dtPolicy As New DataTable
+        Dim dt As DataTable
+        Dim dtPolicy As DataTable
         Try
 
             Dim slno As String = Request("slno")
@@ -234,7 +234,7 @@ Partial Class CRM_CRMNewSLAPolicy
     End Sub
 
     Private Sub fillRptSLAPolicy()
-        Dim dt As New DataTable
+        Dim dt As DataTable
         Try
 
             ' One repeater row is created per priority returned here.
@@ -244,7 +244,7 @@ Partial Class CRM_CRMNewSLAPolicy
                 rptslapolicy.DataBind()
                 With rptslapolicy
                     For i = 0 To rptslapolicy.Items.Count - 1
-                        Dim ddlresp As New DropDownList
+                        Dim ddlresp As DropDownList
                         ddlresp = CType(rptslapolicy.Items(i).FindControl("ddlResp"), DropDownList)
                         ' These texts double as values. They must match the units converted in
                         ' btnSave_Click and the stored SPC_RESPTYPE and SPC_RESOLVETYPE.
@@ -252,14 +252,14 @@ Partial Class CRM_CRMNewSLAPolicy
                         ddlresp.Items.Insert(1, "HRS")
                         ddlresp.Items.Insert(2, "DAY")
                         ddlresp.Items.Insert(3, "MON")
-                        Dim ddlReso As New DropDownList
+                        Dim ddlReso As DropDownList
                         ddlReso = CType(rptslapolicy.Items(i).FindControl("ddlResv"), DropDownList)
                         ddlReso.Items.Insert(0, "MIN")
                         ddlReso.Items.Insert(1, "HRS")
                         ddlReso.Items.Insert(2, "DAY")
                         ddlReso.Items.Insert(3, "MON")
 
-                        Dim ddloperationhrs As New DropDownList
+                        Dim ddloperationhrs As DropDownList
                         ddloperationhrs = CType(rptslapolicy.Items(i).FindControl("ddlopeartionalHrs"), DropDownList)
                         ' The business hours list is fetched again for every repeater row.
                         Dim dtOperationHrs As DataTable = _crmBll.GetBusinessHrs()
@@ -268,7 +268,7 @@ Partial Class CRM_CRMNewSLAPolicy
                         ddloperationhrs.DataValueField = "BH_SLNO"
                         ddloperationhrs.DataBind()
 
-                        Dim ddlEsca As New DropDownList
+                        Dim ddlEsca As DropDownList
                         ddlEsca = CType(rptslapolicy.Items(i).FindControl("ddlescalation"), DropDownList)
                         ' "Yes" and "No" are the only values btnSave_Click maps to the stored
                         ' flag.
