@@ -32,7 +32,7 @@ Partial Class CRM_CRMNewSLAPolicy
         Try
 
             Dim _sla As New crmSLAPolicy
-            Dim _Data As String = ""
+            Dim _Saved As Boolean
             Dim _sladtls As CrmSlaPolicyDtlsDto
             Dim _slaList As New List(Of CrmSlaPolicyDtlsDto)
 
@@ -121,9 +121,9 @@ Partial Class CRM_CRMNewSLAPolicy
                 .ListDetailDTO = _slaList
             End With
 
-            _Data = _crmBll.SaveSLAPolicy(_sla)
+            _Saved = _crmBll.SaveSLAPolicy(_sla)
 
-            If _Data = True Then
+            If _Saved Then
                 _genFun.RunScript(Me, "ShowError('Info','Data Saved Successfully');", False)
 
 
