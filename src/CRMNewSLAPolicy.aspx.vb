@@ -87,32 +87,32 @@ Partial Class CRM_CRMNewSLAPolicy
                         _sladtls.US_CODE = Session("UserCode")
 
                         Dim strDrvalue As String = CType(rptslapolicy.Items(i).FindControl("ddlResp"), DropDownList).SelectedValue
-                        Dim strTxtvalue As Double = Val(Trim(CType(rptslapolicy.Items(i).FindControl("txtResp"), TextBox).Text))
+                        Dim dblTxtvalue As Double = Val(Trim(CType(rptslapolicy.Items(i).FindControl("txtResp"), TextBox).Text))
                         ' The time is stored in minutes as well as in the entered unit. A month
                         ' counts as 30 days, so 2 MON gives 2 * 60 * 24 * 30 = 86400 minutes. An
                         ' unknown unit leaves the minutes unset.
                         If strDrvalue = "MIN" Then
-                            _sladtls.SPN_RESPWITHINMINS = strTxtvalue
+                            _sladtls.SPN_RESPWITHINMINS = dblTxtvalue
                         ElseIf strDrvalue = "HRS" Then
-                            _sladtls.SPN_RESPWITHINMINS = strTxtvalue * 60
+                            _sladtls.SPN_RESPWITHINMINS = dblTxtvalue * 60
                         ElseIf strDrvalue = "DAY" Then
-                            _sladtls.SPN_RESPWITHINMINS = strTxtvalue * 60 * 24
+                            _sladtls.SPN_RESPWITHINMINS = dblTxtvalue * 60 * 24
                         ElseIf strDrvalue = "MON" Then
-                            _sladtls.SPN_RESPWITHINMINS = strTxtvalue * 60 * 24 * 30
+                            _sladtls.SPN_RESPWITHINMINS = dblTxtvalue * 60 * 24 * 30
                         End If
 
                         Dim strresolveDrvalue As String = CType(rptslapolicy.Items(i).FindControl("ddlResv"), DropDownList).SelectedValue
-                        Dim strresolveTxtvalue As Double = Val(Trim(CType(rptslapolicy.Items(i).FindControl("txtResv"), TextBox).Text))
+                        Dim dblresolveTxtvalue As Double = Val(Trim(CType(rptslapolicy.Items(i).FindControl("txtResv"), TextBox).Text))
                         ' Same conversion for the resolution time. For example, 3 HRS gives 180
                         ' minutes.
                         If strresolveDrvalue = "MIN" Then
-                            _sladtls.SPN_RESOLVEWITHINMINS = strresolveTxtvalue
+                            _sladtls.SPN_RESOLVEWITHINMINS = dblresolveTxtvalue
                         ElseIf strresolveDrvalue = "HRS" Then
-                            _sladtls.SPN_RESOLVEWITHINMINS = strresolveTxtvalue * 60
+                            _sladtls.SPN_RESOLVEWITHINMINS = dblresolveTxtvalue * 60
                         ElseIf strresolveDrvalue = "DAY" Then
-                            _sladtls.SPN_RESOLVEWITHINMINS = strresolveTxtvalue * 60 * 24
+                            _sladtls.SPN_RESOLVEWITHINMINS = dblresolveTxtvalue * 60 * 24
                         ElseIf strresolveDrvalue = "MON" Then
-                            _sladtls.SPN_RESOLVEWITHINMINS = strresolveTxtvalue * 60 * 24 * 30
+                            _sladtls.SPN_RESOLVEWITHINMINS = dblresolveTxtvalue * 60 * 24 * 30
                         End If
                         _slaList.Add(_sladtls)
                     Next
